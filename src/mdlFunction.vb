@@ -1,5 +1,3 @@
-Imports Excel = Microsoft.Office.Interop.Excel
-
 Module mdlFunction
     Public blnXls As Boolean
     Public blnLibre As Boolean

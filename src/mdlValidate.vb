@@ -29,7 +29,7 @@ Module mdlValidate
 		Dim settings As XmlReaderSettings ' Параметры используются для создания нового экземпляра XmlReader.
 		
 		' 1. Проверить наличие каталога с файлами схемы XML и записать путь
-		Dim pXSD As String = New DirectoryInfo(CurDir() & "..\XSD\").FullName
+		Dim pXSD As String = New DirectoryInfo(CurDir() & "\..\XSD\").FullName
 		documents = "*.xsd"
 
 		strLog = strLog + vbCrLf + vbCrLf + "Проверка XML-файла """ + XMLFile + """..."
@@ -92,6 +92,7 @@ Module mdlValidate
                     
                         End While
                     Catch ex As XmlException
+                        isValid = False
                         strLog = strLog + vbCrLf + ex.Message
                     End Try
                     reader.Close()
