@@ -7,11 +7,7 @@ Public Class frmMain
     ' Moves the bar of the window on screen: the modules call this from the job threads, where frmMain is another instance.
     Public Shared Sub SetPBValue(ByVal value As Integer)
         For Each window As frmMain In Application.OpenForms.OfType(Of frmMain)()
-            If window.InvokeRequired Then
-                window.Invoke(New Action(Of Integer)(AddressOf SetPBValue), value)
-            Else
-                window.pbMain.Value = value
-            End If
+            window.Invoke(New MethodInvoker(Sub() window.pbMain.Value = value))
         Next
     End Sub
 
@@ -33,7 +29,7 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' J1: loads each sheet of EGISSO.xlsx that the workbook holds into dbEGISSO.db3.
+    ''' Loads each sheet of EGISSO.xlsx that the workbook holds into dbEGISSO.db3.
     ''' </summary>
     Friend Sub LoadLMSZ()
         Try
@@ -73,7 +69,7 @@ Public Class frmMain
     End Sub
 
     ''' <summary>
-    ''' J2: writes the facts of the workbook as one package beside it, then checks the package (J3).
+    ''' Writes the facts of the workbook as one package beside it, then checks it against the schemas.
     ''' </summary>
     Friend Sub ExportXML(ByVal fileName As String)
         strLog = ""
