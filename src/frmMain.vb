@@ -92,11 +92,12 @@ Public Class frmMain
             Next
 
             Dim n As Integer = 0
+            Dim strName As String
             Do
                 n += 1
                 XMLFile = dtFact.Rows(0)(1) & "_10.06.S_" & n.ToString("000") & ".xml"
-            Loop While File.Exists(Path.Combine(Path.GetDirectoryName(fileName), XMLFile))
-            Dim strName As String = Path.Combine(Path.GetDirectoryName(fileName), XMLFile)
+                strName = Path.Combine(Path.GetDirectoryName(fileName), XMLFile)
+            Loop While File.Exists(strName)
 
             Dim myXML As New XmlTextWriter(strName, System.Text.Encoding.UTF8)
             myXML.Formatting = Formatting.Indented
