@@ -138,10 +138,10 @@ Public Class frmMain
         For Each i As Integer In {4, 5, 6}
             mRow(i) = Date4Str(mRow(i))
         Next
-        For Each i As Integer In {9, 10, 15, 16, 21, 22, 25}
+        For Each i As Integer In {9, 10, 15, 16, 21, 22, 27}
             mRow(i) = retamount(mRow(i), Row, i + 1)
         Next
-        For Each i As Integer In {8, 13, 14, 20}
+        For Each i As Integer In {8, 13, 14, 20, 25, 26}
             mRow(i) = strDelvbLf(mRow(i))
         Next
         If Not blnOSZCode("OSZCODE", mRow(1)) Then

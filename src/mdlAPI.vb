@@ -2,7 +2,7 @@ Module mdlAPI
 
 
 #Region "API работа со всей памятью"
-    Public Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal process As IntPtr, ByVal minimumWorkingSetSize As Integer, ByVal maximumWorkingSetSize As Integer) As Integer
+    Public Declare Function SetProcessWorkingSetSize Lib "kernel32.dll" (ByVal process As IntPtr, ByVal minimumWorkingSetSize As IntPtr, ByVal maximumWorkingSetSize As IntPtr) As Integer
 #End Region
 
 #Region "Memory pressure"
@@ -80,6 +80,7 @@ Module mdlAPI
                 ' any handle leaves the loop for the empty Catch.
                 For Each p As System.Diagnostics.Process In System.Diagnostics.Process.GetProcessesByName("FactNaznLMSZ")
                     Call SetProcessWorkingSetSize(p.Handle, -1, -1)
+                    p.Dispose()
                 Next
             End If
 

@@ -58,9 +58,9 @@ Module mdlFunction
     End Function
 
     Public Function retamount(ByVal stramount As String, ByVal Row As Integer, ByVal Col As Integer) As String
-        Dim wsdbl As Single
+        Dim wsdbl As Double
         Dim wstr As String
-        If Single.TryParse(stramount, wsdbl) Then
+        If Double.TryParse(stramount, wsdbl) Then
             wstr = wsdbl.ToString("0.00")
             If wsdbl < 0 Then
                 strLog = strLog & vbCrLf & "В строке " & Row & " столбца " & Col & " (amount) значение не соответствует шаблону"
@@ -81,22 +81,22 @@ Module mdlFunction
             ' Resetting the flags first makes them describe only the file being checked now.
             blnLibre = False
             blnOpenOffice = False
-            Dim wsFile As New System.IO.StreamReader(fileName, System.Text.Encoding.GetEncoding(1251))
-            Dim wsStr As String = wsFile.ReadLine()
-            If fileName.EndsWith(".xlsx") Then
-                If System.Text.RegularExpressions.Regex.IsMatch(wsStr, "PK[\s\S]*\[Content_Types\].xml[\s\S]*") Then
-                    checkXLSX = True
-                ElseIf System.Text.RegularExpressions.Regex.IsMatch(wsStr, "PK[\s\S]*rels/.rels[\s\S]*") Then
-                    checkXLSX = True
-                    blnLibre = True
+            Using wsFile As New System.IO.StreamReader(fileName, System.Text.Encoding.GetEncoding(1251))
+                Dim wsStr As String = wsFile.ReadLine()
+                If fileName.EndsWith(".xlsx") Then
+                    If System.Text.RegularExpressions.Regex.IsMatch(wsStr, "PK[\s\S]*\[Content_Types\].xml[\s\S]*") Then
+                        checkXLSX = True
+                    ElseIf System.Text.RegularExpressions.Regex.IsMatch(wsStr, "PK[\s\S]*rels/.rels[\s\S]*") Then
+                        checkXLSX = True
+                        blnLibre = True
+                    End If
+                ElseIf fileName.EndsWith(".xls") Then
+                    checkXLSX = System.Text.RegularExpressions.Regex.IsMatch(wsStr, "РП[\s\S]*(?!\[Content_Types\].xml)[\s\S]*")
+                    blnOpenOffice = System.Text.RegularExpressions.Regex.IsMatch(wsStr, "РП[\s\S]*;\x00\x03\x00юя[\s\S]*")
+                Else
+                    checkXLSX = False
                 End If
-            ElseIf fileName.EndsWith(".xls") Then
-                checkXLSX = System.Text.RegularExpressions.Regex.IsMatch(wsStr, "РП[\s\S]*(?!\[Content_Types\].xml)[\s\S]*")
-                blnOpenOffice = System.Text.RegularExpressions.Regex.IsMatch(wsStr, "РП[\s\S]*;\x00\x03\x00юя[\s\S]*")
-            Else
-                checkXLSX = False
-            End If
-            wsFile.Close()
+            End Using
             Return checkXLSX
         Catch ex As Exception
             Diagnostics.Debug.Print(ex.Message)

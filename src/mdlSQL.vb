@@ -150,7 +150,13 @@ Module mdlSQL
 
         ' Rows with an empty OSZCode are dropped before anything else. CopyToDataTable throws when
         ' no row is left.
-        Dim dt As DataTable = xlsR.AsDataSet().Tables(tableName).Select("OSZCode <> ''").CopyToDataTable
+        Dim dt As DataTable
+        Try
+            dt = xlsR.AsDataSet().Tables(tableName).Select("OSZCode <> ''").CopyToDataTable
+        Catch
+            xlsR.Close()
+            Throw
+        End Try
         Dim mRow As DataRow
         Dim i, MaxCol, rowCount As Integer
         Dim strOSZCode As String = ""
@@ -240,7 +246,13 @@ Module mdlSQL
 
         ' Rows are ordered by Code so the fill-down below carries values from the row that
         ' precedes them in that order.
-        Dim dt As DataTable = xlsR.AsDataSet().Tables(tableName).Select(nRows, "Code").CopyToDataTable
+        Dim dt As DataTable
+        Try
+            dt = xlsR.AsDataSet().Tables(tableName).Select(nRows, "Code").CopyToDataTable
+        Catch
+            xlsR.Close()
+            Throw
+        End Try
         Dim mRowT As DataRow
         Dim i, j, rowCount As Integer
 
@@ -256,6 +268,7 @@ Module mdlSQL
         SQLExeQuery("DELETE FROM DictMSZ; VACUUM;")
         strQ = "INSERT INTO DictMSZ (codeMSZ, Title, codeCategoryKMSZ, codeLevelNPA, codeFundingSource, assignment_info, codePartKMSZ) VALUES ('"
         rowCount = dt.Rows.Count
+        Row = 0
 
         mRowT = dt.Rows(0) 'строка, на случай пустой ячейки в которой продолжаем строку запроса в следующий insert
 
@@ -320,7 +333,13 @@ Module mdlSQL
 
         ' Rows without CodeR are dropped and the rest are inserted in CodeR order, compared as
         ' text.
-        Dim dt As DataTable = xlsR.AsDataSet().Tables(tableName).Select("CodeR <> ''", "CodeR").CopyToDataTable
+        Dim dt As DataTable
+        Try
+            dt = xlsR.AsDataSet().Tables(tableName).Select("CodeR <> ''", "CodeR").CopyToDataTable
+        Catch
+            xlsR.Close()
+            Throw
+        End Try
         Dim mRowT As DataRow
         Dim i, j, rowCount As Integer
 
@@ -366,7 +385,13 @@ Module mdlSQL
         xlsR = ExcelReaderFactory.CreateOpenXmlReader(fStream)
         xlsR.IsFirstRowAsColumnNames = True
 
-        Dim dt As DataTable = xlsR.AsDataSet().Tables(tableName).Select("CODE <> ''", "CODE").CopyToDataTable
+        Dim dt As DataTable
+        Try
+            dt = xlsR.AsDataSet().Tables(tableName).Select("CODE <> ''", "CODE").CopyToDataTable
+        Catch
+            xlsR.Close()
+            Throw
+        End Try
         Dim mRowT As DataRow
         Dim i, j, rowCount As Integer
 
@@ -416,7 +441,13 @@ Module mdlSQL
         xlsR = ExcelReaderFactory.CreateOpenXmlReader(fStream)
         xlsR.IsFirstRowAsColumnNames = True
 
-        Dim dt As DataTable = xlsR.AsDataSet().Tables(tableName).Select("OSZCode <> ''", "OSZCode").CopyToDataTable
+        Dim dt As DataTable
+        Try
+            dt = xlsR.AsDataSet().Tables(tableName).Select("OSZCode <> ''", "OSZCode").CopyToDataTable
+        Catch
+            xlsR.Close()
+            Throw
+        End Try
         Dim mRowT As DataRow
         Dim i, j, rowCount As Integer
 

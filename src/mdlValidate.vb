@@ -86,8 +86,8 @@ Module mdlValidate
                             ' Если найдена ошибка, то поймать исключение и освободить ресурсы объекта XmlReader
                             ' Закроется процесс открытия XML файла, не затрагивая процесс открытия других файлов схемы XML
                             lineError = lineInfo.LineNumber
-                            ' Saved at module level because the handler logs these values as the
-                            ' error position.
+                            ' The node read last; the handler logs the position that the schema
+                            ' error carries, which is that of the node being read.
                             posError = lineInfo.LinePosition
                     
                         End While
@@ -114,7 +114,7 @@ Module mdlValidate
 		If args.Severity = XmlSeverityType.Warning Then
 			strLog = strLog + vbCrLf + "Ошибка: " + args.Message
 		Else
-			strLog = strLog & vbCrLf & "В строке " & lineError & ":" & posError & " ошибка: " & args.Message
+			strLog = strLog & vbCrLf & "В строке " & args.Exception.LineNumber & ":" & args.Exception.LinePosition & " ошибка: " & args.Message
 		End If
 	End Sub
 End Module

@@ -244,12 +244,12 @@ Module mdlXMLExport
 				myXML.WriteEndElement()
 			End If
 			
-			XMLWriteElement(myXML, "af:content", foundRows(23))
+			XMLWriteElement(myXML, "af:content", foundRows(25))
 			
-			XMLWriteElement(myXML, "af:comment", foundRows(24))
+			XMLWriteElement(myXML, "af:comment", foundRows(26))
 			
 			myXML.WriteStartElement("af:equivalentAmount")
-			myXML.WriteString(foundRows(25))
+			myXML.WriteString(foundRows(27))
 			myXML.WriteEndElement()
 			
 			myXML.WriteEndElement()

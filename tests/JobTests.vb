@@ -57,6 +57,11 @@ Public Class JobTests
         window.LoadLMSZ()
         Assert.Equal("Загрузка справочников завершена", window.txtLog.Text)
         Assert.Equal({"2", "2", "2", "2", "2", "1"}, {"LMSZ", "KMSZ", "DictMSZ", "OKTMO", "OKSM", "OSZCODE"}.Select(Function(t) Rows("SELECT COUNT(*) FROM " & t)(0)))
+        ' An import that fails on a sheet leaves the workbook free for the next one.
+        For Each import As Action(Of String) In New Action(Of String)() {AddressOf EGISSO2DB, AddressOf ImportDictMSZ, AddressOf ImportOKTMO, AddressOf ImportOKSM, AddressOf ImportOSZCODE}
+            Assert.ThrowsAny(Of Exception)(Sub() import("Fact"))
+            File.Open("EGISSO.xlsx", FileMode.Open, FileAccess.Read).Close()
+        Next
     End Sub
 
     <Fact>
@@ -72,7 +77,7 @@ Public Class JobTests
         Dim af As XNamespace = "urn://egisso-ru/types/assignment-fact/1.0.3"
         Dim prsn As XNamespace = "urn://egisso-ru/types/prsn-info/1.0.3"
         Dim facts() As XElement = XDocument.Load(Path.Combine(Work, XMLFile)).Descendants(af + "fact").ToArray()
-        Assert.Equal({"1", "2"}, facts.Select(Function(f) f.Element(af + "ID").Value))
+        Assert.Equal({"1", "2", "3"}, facts.Select(Function(f) f.Element(af + "ID").Value))
         Assert.Equal("12345678964", facts(0).Element(af + "mszReceiver").Element(prsn + "SNILS").Value)
         Assert.Equal("98765432183", facts(0).Element(af + "reasonPersons").Element(prsn + "prsnInfo").Element(prsn + "SNILS").Value)
         Assert.Equal("2023-03-15", facts(0).Element(af + "decision_date").Value)
@@ -80,6 +85,8 @@ Public Class JobTests
         Assert.Equal("01223344586", facts(1).Element(af + "mszReceiver").Element(prsn + "SNILS").Value)
         Assert.Null(facts(1).Element(af + "reasonPersons"))
         Assert.Equal("3.00", facts(1).Descendants(af + "natural_form").Single().Element(af + "amount").Value)
+        Dim service As XElement = facts(2).Descendants(af + "serviceForm").Single()
+        Assert.Equal({"Уборка квартиры", "123456.78"}, {service.Element(af + "content").Value, service.Element(af + "equivalentAmount").Value})
         Assert.EndsWith("XML-файл ""0150_10.06.S_001.xml"" проверен на корректность", window.txtLog.Text)
     End Sub
 

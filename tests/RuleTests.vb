@@ -59,6 +59,7 @@ Public Class RuleTests
     Public Sub RetamountFormatsAmountsAndLogsTheNegativeAndTheNonNumericOnes()
         strLog = ""
         Assert.Equal("1500.50", retamount("1500.5", 2, 10))
+        Assert.Equal("123456.78", retamount("123456.78", 2, 10))
         Assert.Equal("", retamount("", 3, 10))
         Assert.Equal("", strLog)
         Assert.Equal("-3.00", retamount("-3", 4, 10))
@@ -83,13 +84,13 @@ Public Class RuleTests
         Assert.False(checkXLSX(Path.Combine(Work, "dbEGISSO.db3")))
     End Sub
 
-    ' What the writer makes of one row of 26 empty cells, with value in the given column.
+    ' What the writer makes of one row of 28 empty cells, with value in the given column.
     Private Shared Function Written(ByVal write As Action(Of XmlTextWriter, DataRow), ByVal column As Integer, ByVal value As String) As String
         Dim dt As New DataTable
-        For i As Integer = 0 To 25
+        For i As Integer = 0 To 27
             dt.Columns.Add()
         Next
-        Dim row As DataRow = dt.Rows.Add(Enumerable.Repeat(Of Object)("", 26).ToArray())
+        Dim row As DataRow = dt.Rows.Add(Enumerable.Repeat(Of Object)("", 28).ToArray())
         row(column) = value
         Using text As New StringWriter
             Dim myXML As New XmlTextWriter(text)
