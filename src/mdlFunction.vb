@@ -22,15 +22,12 @@ Module mdlFunction
     End Function
 
     Public Function blnRegExp(ByVal str As String, ByVal strRegExp As String) As Boolean
-        Dim result As Boolean
         If Len(str) < 1 Then
             Return False
         Else
-            blnRegExp = False
             ' The anchors make the pattern match the whole string.
             Dim reg As New System.Text.RegularExpressions.Regex("^" + strRegExp + "$")
-            result = reg.IsMatch(str).ToString
-            Return result
+            Return reg.IsMatch(str)
         End If
     End Function
 
