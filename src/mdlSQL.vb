@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Text
 Imports System.Data.SQLite
-Imports System.Data.OleDb
 Imports Excel
 Imports System.Text.RegularExpressions
 
@@ -14,7 +13,6 @@ Module mdlSQL
     ''' </summary>
     Public baseName As String = "dbEGISSO.db3"
     Dim query As String
-    Dim queryTotal As String
     ''' <summary>
     ''' Counts the rows sent to the database by the current import.
     ''' </summary>
@@ -158,7 +156,7 @@ Module mdlSQL
             Throw
         End Try
         Dim mRow As DataRow
-        Dim i, MaxCol, rowCount As Integer
+        Dim i, MaxCol As Integer
         Dim strOSZCode As String = ""
 
         ' Only LMSZ and KMSZ are imported here; any other name reads the workbook and leaves
@@ -203,7 +201,6 @@ Module mdlSQL
             strQ = "INSERT INTO KMSZ (OSZName, OSZCode, GUIDKMSZ, title, codeCategoryKMSZ) VALUES ('"
         End If
 
-        rowCount = dt.Rows.Count
         strOSZCode = ""
         Row = 0
 
@@ -254,7 +251,7 @@ Module mdlSQL
             Throw
         End Try
         Dim mRowT As DataRow
-        Dim i, j, rowCount As Integer
+        Dim i As Integer
 
         For i = 0 To MaxCol - 1
             strHead = strHead & dt.Columns(i).Caption
@@ -267,7 +264,6 @@ Module mdlSQL
 
         SQLExeQuery("DELETE FROM DictMSZ; VACUUM;")
         strQ = "INSERT INTO DictMSZ (codeMSZ, Title, codeCategoryKMSZ, codeLevelNPA, codeFundingSource, assignment_info, codePartKMSZ) VALUES ('"
-        rowCount = dt.Rows.Count
         Row = 0
 
         mRowT = dt.Rows(0) 'строка, на случай пустой ячейки в которой продолжаем строку запроса в следующий insert
@@ -340,8 +336,7 @@ Module mdlSQL
             xlsR.Close()
             Throw
         End Try
-        Dim mRowT As DataRow
-        Dim i, j, rowCount As Integer
+        Dim i As Integer
 
         For i = 0 To MaxCol - 1
             strHead = strHead & dt.Columns(i).Caption
@@ -354,10 +349,7 @@ Module mdlSQL
 
         SQLExeQuery("DELETE FROM OKTMO; VACUUM;")
         strQ = "INSERT INTO OKTMO(CodeR, OKTMO, Name, Description) VALUES ('"
-        rowCount = dt.Rows.Count
         Row = 0
-        mRowT = dt.Rows(0) 'строка, на случай пустой ячейки в которой продолжаем строку запроса в следующий insert
-
 
         For Each mRow As DataRow In dt.Rows
 
@@ -392,8 +384,7 @@ Module mdlSQL
             xlsR.Close()
             Throw
         End Try
-        Dim mRowT As DataRow
-        Dim i, j, rowCount As Integer
+        Dim i As Integer
 
         For i = 0 To MaxCol - 1
             strHead = strHead & dt.Columns(i).Caption
@@ -407,10 +398,7 @@ Module mdlSQL
 
         SQLExeQuery("DELETE FROM OKSM; VACUUM;")
         strQ = "INSERT INTO OKSM(CODE, Name, FullName, CODE2, CODE3) VALUES ('"
-        rowCount = dt.Rows.Count
         Row = 0
-        mRowT = dt.Rows(0) 'строка, на случай пустой ячейки в которой продолжаем строку запроса в следующий insert
-
 
         For Each mRow As DataRow In dt.Rows
 
@@ -448,8 +436,7 @@ Module mdlSQL
             xlsR.Close()
             Throw
         End Try
-        Dim mRowT As DataRow
-        Dim i, j, rowCount As Integer
+        Dim i As Integer
 
         For i = 0 To MaxCol - 1
             strHead = strHead & dt.Columns(i).Caption
@@ -462,10 +449,7 @@ Module mdlSQL
 
         SQLExeQuery("DELETE FROM OSZCODE; VACUUM;")
         strQ = "INSERT INTO OSZCODE(Name, OSZCode, INN, OGRN, KPP, OSZName) VALUES ('"
-        rowCount = dt.Rows.Count
         Row = 0
-        mRowT = dt.Rows(0) 'строка, на случай пустой ячейки в которой продолжаем строку запроса в следующий insert
-
 
         For Each mRow As DataRow In dt.Rows
 
@@ -488,8 +472,6 @@ Module mdlSQL
     ''' connection, returns False, so CreateTables then tries to create the table.
     ''' </summary>
     Function blnTbl(ByVal tableName As String) As Boolean
-        Dim dtCnt As Integer
-
         Try
             If connection.State = ConnectionState.Closed Then checkConnect()
             command = connection.CreateCommand
@@ -531,8 +513,6 @@ Module mdlSQL
     ''' table, gives False.
     ''' </summary>
     Function blnGUID(ByVal tableName As String, ByVal OSZCode As String, ByVal GUID As String) As Boolean
-        Dim dtCnt As Integer
-
         Try
             If connection.State = ConnectionState.Closed Then checkConnect()
             command = connection.CreateCommand
@@ -552,8 +532,6 @@ Module mdlSQL
     ''' True when tableName has a row whose CODE equals OKSMCode; errors give False.
     ''' </summary>
     Function blnOKSM(ByVal tableName As String, ByVal OKSMCode As String) As Boolean
-        Dim dtCnt As Integer
-
         Try
             If connection.State = ConnectionState.Closed Then checkConnect()
             command = connection.CreateCommand
@@ -573,8 +551,6 @@ Module mdlSQL
     ''' Same lookup as blnGUID: true when a row with this OSZCode exists, False on any error.
     ''' </summary>
     Function blnOSZCode(ByVal tableName As String, ByVal OSZCode As String) As Boolean
-        Dim dtCnt As Integer
-
         Try
             If connection.State = ConnectionState.Closed Then checkConnect()
             command = connection.CreateCommand
