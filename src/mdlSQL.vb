@@ -271,28 +271,21 @@ Module mdlSQL
         For Each mRow As DataRow In dt.Rows
             ' Each cell of fewer than two characters takes the last longer value seen in that
             ' column. mRowT is the first row itself, so it also serves as the carry.
-            If Len(mRow(0).ToString) > 1 Then mRowT(0) = mRow(0) Else
-            mRow(0) = mRowT(0)
-            If Len(mRow(1).ToString) > 1 Then mRowT(1) = mRow(1) Else
-            mRow(1) = mRowT(1)
+            If Len(mRow(0).ToString) > 1 Then mRowT(0) = mRow(0) Else mRow(0) = mRowT(0)
+            If Len(mRow(1).ToString) > 1 Then mRowT(1) = mRow(1) Else mRow(1) = mRowT(1)
 
-            If Len(mRow(2).ToString) > 1 Then mRowT(2) = mRow(2) Else
-            mRow(2) = mRowT(2)
+            If Len(mRow(2).ToString) > 1 Then mRowT(2) = mRow(2) Else mRow(2) = mRowT(2)
             ' Parentheses and colons are removed from the category code before it is checked and
             ' stored.
             mRow(2) = Text.RegularExpressions.Regex.Replace(mRow(2), "[(:)]", "")
 
-            If Len(mRow(3).ToString) > 1 Then mRowT(3) = mRow(3) Else
-            mRow(3) = mRowT(3)
+            If Len(mRow(3).ToString) > 1 Then mRowT(3) = mRow(3) Else mRow(3) = mRowT(3)
 
-            If Len(mRow(4).ToString) > 1 Then mRowT(4) = mRow(4) Else
-            mRow(4) = mRowT(4)
+            If Len(mRow(4).ToString) > 1 Then mRowT(4) = mRow(4) Else mRow(4) = mRowT(4)
 
-            If Len(mRow(5).ToString) > 1 Then mRowT(5) = mRow(5) Else
-            mRow(5) = mRowT(5)
+            If Len(mRow(5).ToString) > 1 Then mRowT(5) = mRow(5) Else mRow(5) = mRowT(5)
 
-            If Len(mRow(6).ToString) > 1 Then mRowT(6) = mRow(6) Else
-            mRow(6) = mRowT(6)
+            If Len(mRow(6).ToString) > 1 Then mRowT(6) = mRow(6) Else mRow(6) = mRowT(6)
 
             ' A category code that is not four two-digit groups separated by whitespace is only
             ' written to the debug output; the row is still inserted.
