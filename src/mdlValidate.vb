@@ -12,8 +12,6 @@ Module mdlValidate
 	''' Messages accumulate across calls and are never cleared here.
 	''' </summary>
 	Public strLog As String = ""	' Лог-файл
-	Private lineError As Integer ' Номер строки с ошибкой
-    Private posError As Integer ' Позиция ошибки в строке
     Private isValid As Boolean = True ' True, если XML-файл корректен,False - XML-файл некорректен
 
 	Public Sub XMLValidate(ByVal strName As String)
@@ -23,8 +21,6 @@ Module mdlValidate
 		Dim reader As XmlReader	' XML файл
 		
 		Dim documents As String	' Все файлы схемы XML
-		
-		Dim lineInfo As IXmlLineInfo ' Интерфейс возвращает номер строки и позицию текущего узла
 		
 		Dim settings As XmlReaderSettings ' Параметры используются для создания нового экземпляра XmlReader.
 		
@@ -75,8 +71,6 @@ Module mdlValidate
                     ' с помощью settings.ValidationType = ValidationType.Schema
                     reader = XmlReader.Create(strName, settings)
 
-                    ' Интерфейс возвращает номер строки и позицию текущего узла
-                    lineInfo = reader
                     ' An XmlException means the file is not well-formed. Reading stops at that
                     ' point and the message is logged.
                     Try
@@ -85,10 +79,6 @@ Module mdlValidate
                         While (reader.Read())
                             ' Если найдена ошибка, то поймать исключение и освободить ресурсы объекта XmlReader
                             ' Закроется процесс открытия XML файла, не затрагивая процесс открытия других файлов схемы XML
-                            lineError = lineInfo.LineNumber
-                            ' The node read last; the handler logs the position that the schema
-                            ' error carries, which is that of the node being read.
-                            posError = lineInfo.LinePosition
                     
                         End While
                     Catch ex As XmlException
