@@ -238,14 +238,14 @@ Module mdlSQL
 
         ' A row is kept if any column other than codeMSZ has a value, so rows that are only a
         ' continuation still come through.
-        Dim nRows As String = "Title <> '' or codeCategoryKMSZ <> '' or codeLevelNPA <> '' or codeFundingSource <> '' or " & _
+        Dim rowFilter As String = "Title <> '' or codeCategoryKMSZ <> '' or codeLevelNPA <> '' or codeFundingSource <> '' or " & _
             "assignment_info <> '' or codePartKMSZ <> ''"
 
         ' Rows are ordered by Code so the fill-down below carries values from the row that
         ' precedes them in that order.
         Dim dt As DataTable
         Try
-            dt = xlsR.AsDataSet().Tables(tableName).Select(nRows, "Code").CopyToDataTable
+            dt = xlsR.AsDataSet().Tables(tableName).Select(rowFilter, "Code").CopyToDataTable
         Catch
             xlsR.Close()
             Throw
