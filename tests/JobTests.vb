@@ -38,7 +38,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J0_SetPBValueMovesTheBarOfTheWindowOnScreenFromAJobThread()
+    Public Sub SetPBValueMovesTheBarOfTheWindowOnScreenFromAJobThread()
         Using window As New frmMain
             window.Show()
             Dim job As New Threading.Thread(Sub() frmMain.SetPBValue(40))
@@ -51,7 +51,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J1_LoadFillsTheSixTablesAndASecondRunReplacesTheirRows()
+    Public Sub LoadFillsTheSixTablesAndASecondRunReplacesTheirRows()
         Dim window As New frmMain
         window.LoadLMSZ()
         window.LoadLMSZ()
@@ -65,7 +65,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J2_ExportWritesThePackageOfTheFactsBesideTheInputAndChecksIt()
+    Public Sub ExportWritesThePackageOfTheFactsBesideTheInputAndChecksIt()
         For Each old As String In Directory.GetFiles(Work, "*_10.06.S_*.xml")
             File.Delete(old)
         Next
@@ -91,7 +91,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_APackageThatLacksARequiredElementOrIsNotWellFormedFails()
+    Public Sub APackageThatLacksARequiredElementOrIsNotWellFormedFails()
         Dim strName As String = Path.Combine(Work, "bad.xml")
         File.WriteAllText(strName, "<data xmlns=""urn://egisso-ru/msg/10.06.S/1.0.2"" xmlns:pac=""urn://egisso-ru/types/package-RAF/1.0.3"">" &
             vbLf & "<pac:package><pac:packageID>1</pac:packageID></pac:package></data>")
@@ -107,7 +107,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_AMissingSchemaFolderIsLogged()
+    Public Sub AMissingSchemaFolderIsLogged()
         Dim top As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
         Directory.CreateDirectory(Path.Combine(top, "XSD", "schemas", "smev3"))
         Directory.CreateDirectory(Path.Combine(top, "work"))
@@ -120,7 +120,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J4_CheckThreadStateIsTrueOnlyWhileAJobThreadRuns()
+    Public Sub CheckThreadStateIsTrueOnlyWhileAJobThreadRuns()
         Dim forms = FactNaznLMSZ.My.MyProject.Forms
         Assert.False(CheckThreadState())
         Dim release As New Threading.ManualResetEvent(False)
@@ -133,7 +133,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J5_FlushMemory2CollectsWhatNothingHolds()
+    Public Sub FlushMemory2CollectsWhatNothingHolds()
         ' Made on a thread that has ended, so that no stack still points at it.
         Dim weak As WeakReference = Nothing
         Dim job As New Threading.Thread(Sub() weak = New WeakReference(New Byte(1000) {}))

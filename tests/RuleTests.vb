@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Xml
 Imports Xunit
 
-' The rules of J1's load, read back from dbEGISSO.db3 after one load of data\EGISSO.xlsx.
+' The rules of the load of the reference workbook, read back from dbEGISSO.db3 after one load of data\EGISSO.xlsx.
 Public Class LoadedWorkbook
     Public Sub New()
         Enter()
