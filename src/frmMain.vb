@@ -74,10 +74,14 @@ Public Class frmMain
     Friend Sub ExportXML(ByVal fileName As String)
         strLog = ""
         Try
-            Dim xlsR As Excel.IExcelDataReader = Excel.ExcelReaderFactory.CreateOpenXmlReader(File.Open(fileName, FileMode.Open, FileAccess.Read))
-            xlsR.IsFirstRowAsColumnNames = True
-            Dim dsFacts As DataSet = xlsR.AsDataSet()
-            xlsR.Close()
+            Dim dsFacts As DataSet
+            ' The stream is released also when the workbook can't be read.
+            Using fStream As FileStream = File.Open(fileName, FileMode.Open, FileAccess.Read)
+                Dim xlsR As Excel.IExcelDataReader = Excel.ExcelReaderFactory.CreateOpenXmlReader(fStream)
+                xlsR.IsFirstRowAsColumnNames = True
+                dsFacts = xlsR.AsDataSet()
+                xlsR.Close()
+            End Using
             Dim dtFact As DataTable = dsFacts.Tables("Fact")
             Dim dtReceiver As DataTable = dsFacts.Tables("Receiver")
             Dim dtReason As DataTable = dsFacts.Tables("Reason")
